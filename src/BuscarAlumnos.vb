@@ -163,7 +163,7 @@ Public Class BuscarAlumnos
                 ' When the subject is not found in a non-empty table, Regresa_Num_Examenes still
                 ' returns True and leaves num_examenes unchanged (0 on the first load).
                 ' TipoExamen_vs_NumExamenes then rejects it, because 0 matches no case.
-                If Regresa_Num_Examenes(DS_Datos.Tables(10), clave_materia, num_examenes) = False Then
+                If Regresa_Num_Examenes(DS_Datos.Tables(TABLAS.NUM_EXAMENES), clave_materia, num_examenes) = False Then
                     Return False
                 Else
                     If DS_Datos.Tables(TABLAS.INSCRIP_REV) IsNot Nothing AndAlso DS_Datos.Tables(TABLAS.INSCRIP_REV).Rows.Count > 0 Then
@@ -308,7 +308,7 @@ Public Class BuscarAlumnos
                             For x As Short = 0 To DT_kardex.Rows.Count - 1
                                 For y As Short = 0 To DS_dATOS.Tables(TABLAS.INSCRIP).Rows.Count - 1
                                     If DT_kardex.Rows(x)("clave_unica") = DS_dATOS.Tables(TABLAS.INSCRIP).Rows(y)("clave_unica") Then
-                                        Inserta_Alumnos_BD(DS_dATOS.Tables(TABLAS.INSCRIP).Rows(y)("clave_unica"), Me.clave_materia, Me.clave_grupo, obj_tipo_examen, 1, ordinario)
+                                        Inserta_Alumnos_BD(DS_dATOS.Tables(TABLAS.INSCRIP).Rows(y)("clave_unica"), Me.clave_materia, Me.clave_grupo, obj_tipo_examen, 1, IIf(ordinario = True, 1, 0))
                                     End If
                                 Next
                             Next
@@ -387,7 +387,7 @@ Public Class BuscarAlumnos
     Private Function Prepara_Columnas_DataGridView(ByVal dgv_datos As DataGridView, _
                                                    ByVal obj_tipo_examen As TIPOSEXAMEN) As DataGridView
 
-        dgv_datos = Configura_Columna(dgv_datos, "Numero", "Num.", True, True, True, DataGridViewContentAlignment.NotSet, DataGridViewContentAlignment.MiddleCenter, Color.White, 0)
+        dgv_datos = Configura_Columna(dgv_datos, "numero", "Num.", True, True, True, DataGridViewContentAlignment.NotSet, DataGridViewContentAlignment.MiddleCenter, Color.White, 0)
         dgv_datos = Configura_Columna(dgv_datos, "clave_unica", "Clave Única", True, True, False, DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleCenter, Color.LightGray, 1)
         dgv_datos = Configura_Columna(dgv_datos, "nombre_alumno", "Nombre de Alumno", True, True, False, DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleLeft, Color.White, 0)
         If obj_tipo_examen = 5 AndAlso ordinario Then 'EXTRA
