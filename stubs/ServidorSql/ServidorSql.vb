@@ -218,15 +218,11 @@ Module ServidorSql
     Private Function LeerValor(ByVal d As Byte(), ByRef p As Integer) As Object
         Dim tipo As Byte = d(p) : p += 1
         Select Case tipo
-            Case &H26, &H68, &H6D 'INTN, BITN, FLTN
+            Case &H26 'INTN
                 p += 1
                 Dim largo As Integer = d(p) : p += 1
                 Dim valor As Object = Nothing
-                If tipo = &H6D AndAlso largo = 4 Then
-                    valor = CDbl(BitConverter.ToSingle(d, p))
-                ElseIf tipo = &H6D AndAlso largo = 8 Then
-                    valor = BitConverter.ToDouble(d, p)
-                ElseIf largo = 1 Then
+                If largo = 1 Then
                     valor = CInt(d(p))
                 ElseIf largo = 2 Then
                     valor = BitConverter.ToInt16(d, p)
@@ -238,22 +234,12 @@ Module ServidorSql
                 p += largo
                 Return valor
             Case &HA7, &HAF, &HE7, &HEF 'VARCHAR, CHAR, NVARCHAR, NCHAR
-                Dim maximo As Integer = BitConverter.ToUInt16(d, p) : p += 2 + 5
-                Dim bytes As New MemoryStream
-                If maximo = &HFFFF Then
-                    If BitConverter.ToInt64(d, p) = -1 Then p += 8 : Return Nothing
-                    p += 8
-                    Do
-                        Dim trozo As Integer = BitConverter.ToInt32(d, p) : p += 4
-                        If trozo = 0 Then Exit Do
-                        bytes.Write(d, p, trozo) : p += trozo
-                    Loop
-                Else
-                    Dim largo As Integer = BitConverter.ToUInt16(d, p) : p += 2
-                    If largo = &HFFFF Then Return Nothing
-                    bytes.Write(d, p, largo) : p += largo
-                End If
-                Return If(tipo >= &HE7, Encoding.Unicode.GetString(bytes.ToArray()), Encoding.Latin1.GetString(bytes.ToArray()))
+                p += 2 + 5
+                Dim largo As Integer = BitConverter.ToUInt16(d, p) : p += 2
+                If largo = &HFFFF Then Return Nothing
+                p += largo
+                If tipo >= &HE7 Then Return Encoding.Unicode.GetString(d, p - largo, largo)
+                Return Encoding.Latin1.GetString(d, p - largo, largo)
             Case Else
                 Throw New NotSupportedException("Tipo de parámetro no soportado: 0x" & tipo.ToString("X2"))
         End Select
