@@ -923,11 +923,9 @@ Public Class BuscarAlumnos
                 Dim parciales As Short = 0
                 Dim promedio_parciales As Short = 0
                 For x As Short = 0 To DT_Parciales.Rows.Count - 1
-                    ' Every row for the student overwrites the grade cell, whatever its
-                    ' numero_parcial. The value left is the one from the last matching row in
-                    ' table order. Only the row whose number equals the requested type sets
-                    ' existen_calificaciones.
-                    If DT_Parciales.Rows(x)("clave_unica") = clave_unica Then
+                    ' Only the student's row whose numero_parcial is the requested type fills the
+                    ' grade cell and sets existen_calificaciones.
+                    If DT_Parciales.Rows(x)("clave_unica") = clave_unica AndAlso DT_Parciales.Rows(x)("numero_parcial") = obj_tipo_examen Then
                         Select Case DT_Parciales.Rows(x)("numero_parcial")
                             Case Is = 1
                                 renglon("calificacion") = DT_Parciales.Rows(x)("calificacion")

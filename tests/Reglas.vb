@@ -61,20 +61,21 @@ Public Class Reglas
         Assert.Equal({"2/100/01/5/1/1", "3/100/01/5/1/1", "1/100/01/6/1/1", "5/100/01/6/1/1", "6/100/01/6/1/1", "8/100/01/6/1/1"}, Registrados())
     End Sub
 
-    ' Where a student has the grade, only those without one are recorded; where none has it, every
-    ' student is.
+    ' Where a student has the grade, only those without one are recorded, another published parcial
+    ' aside; where none has it, every student is.
     <Fact>
     Public Sub Algun_alumno_con_la_calificacion_contra_ninguno()
         Materia(200, 1, 4)
-        Inscribir(200, "01", 1, 2)
+        Inscribir(200, "01", 1, 2, 5)
         Inscribir(200, "02", 3, 4)
         Calificacion(200, "01", 1, 2, "8", 1)
+        Calificacion(200, "01", 5, 1, "9", 1)
         Calificacion(200, "02", 3, 1, "8", 1)
 
         Buscar(200, "01", BuscarAlumnos.TIPOSEXAMEN.PARCIAL2, False)
         Buscar(200, "02", BuscarAlumnos.TIPOSEXAMEN.PARCIAL2, False)
 
-        Assert.Equal({"2/200/01/2/1/0", "3/200/02/2/1/0", "4/200/02/2/1/0"}, Registrados())
+        Assert.Equal({"2/200/01/2/1/0", "5/200/01/2/1/0", "3/200/02/2/1/0", "4/200/02/2/1/0"}, Registrados())
     End Sub
 
     <Fact>

@@ -41,9 +41,9 @@ Public Class Trabajos
 
         Dim resultado = New FRegresa_Datos(CONEXION, CICLO, PERIODO, True, FRegresa_Datos.TIPOSEXAMEN.ORDINARIO, 0).Busca_Calificaciones_Faltantes()
 
-        Assert.Equal({"2/200/01/1/1/0", "1/200/01/2/1/0", "2/200/01/2/1/0", "1/200/01/3/1/0", "2/200/01/3/1/0", "2/200/01/4/1/0",
+        Assert.Equal({"2/200/01/1/1/0", "1/200/01/2/1/0", "2/200/01/2/1/0", "1/200/01/3/1/0", "2/200/01/3/1/0", "1/200/01/4/1/0", "2/200/01/4/1/0",
                       "1/200/01/5/1/0", "2/200/01/5/1/0", "1/200/01/6/1/0", "2/200/01/6/1/0"}, Registrados())
-        Assert.Equal({"200/01/1/900/1", "200/01/2/900/2", "200/01/3/900/2", "200/01/4/900/1", "200/01/5/900/2", "200/01/6/900/2"}, Examenes_Faltantes(resultado))
+        Assert.Equal({"200/01/1/900/1", "200/01/2/900/2", "200/01/3/900/2", "200/01/4/900/2", "200/01/5/900/2", "200/01/6/900/2"}, Examenes_Faltantes(resultado))
     End Sub
 
     <Fact>
