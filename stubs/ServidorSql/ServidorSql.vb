@@ -47,7 +47,6 @@ Module ServidorSql
                     Case &H10 : Enviar(sesion, RespuestaLogin(sesion, datos))
                     Case &H1 : Enviar(sesion, Ejecutar(LeerLote(datos), New List(Of KeyValuePair(Of String, Object)), False))
                     Case &H3 : Enviar(sesion, EjecutarRpc(datos))
-                    Case &H6 : Enviar(sesion, Done(&HFD, &H20, 0))
                     Case Else : Enviar(sesion, Fallo(False, "Tipo de paquete no soportado: " & tipo))
                 End Select
             Loop
@@ -205,7 +204,7 @@ Module ServidorSql
             Dim texto As String = CStr(parametros(0).Value)
             Return Ejecutar(texto, parametros.Skip(2).ToList(), True)
         End If
-        nombre = nombre.Substring(nombre.LastIndexOf("."c) + 1).Replace("`", "``")
+        nombre = nombre.Substring(nombre.LastIndexOf("."c) + 1)
         Dim posicionales As New List(Of KeyValuePair(Of String, Object))
         For i As Integer = 0 To parametros.Count - 1
             posicionales.Add(New KeyValuePair(Of String, Object)("@p" & i, parametros(i).Value))
@@ -218,27 +217,18 @@ Module ServidorSql
     Private Function LeerValor(ByVal d As Byte(), ByRef p As Integer) As Object
         Dim tipo As Byte = d(p) : p += 1
         Select Case tipo
-            Case &H26 'INTN
+            Case &H26 'INTN of an int: empty when NULL
                 p += 1
                 Dim largo As Integer = d(p) : p += 1
-                Dim valor As Object = Nothing
-                If largo = 1 Then
-                    valor = CInt(d(p))
-                ElseIf largo = 2 Then
-                    valor = BitConverter.ToInt16(d, p)
-                ElseIf largo = 4 Then
-                    valor = BitConverter.ToInt32(d, p)
-                ElseIf largo = 8 Then
-                    valor = BitConverter.ToInt64(d, p)
-                End If
                 p += largo
-                Return valor
-            Case &HA7, &HAF, &HE7, &HEF 'VARCHAR, CHAR, NVARCHAR, NCHAR
+                If largo = 0 Then Return Nothing
+                Return BitConverter.ToInt32(d, p - 4)
+            Case &HAF, &HE7 'CHAR, NVARCHAR
                 p += 2 + 5
                 Dim largo As Integer = BitConverter.ToUInt16(d, p) : p += 2
                 If largo = &HFFFF Then Return Nothing
                 p += largo
-                If tipo >= &HE7 Then Return Encoding.Unicode.GetString(d, p - largo, largo)
+                If tipo = &HE7 Then Return Encoding.Unicode.GetString(d, p - largo, largo)
                 Return Encoding.Latin1.GetString(d, p - largo, largo)
             Case Else
                 Throw New NotSupportedException("Tipo de parámetro no soportado: 0x" & tipo.ToString("X2"))
@@ -288,18 +278,15 @@ Module ServidorSql
     Private Enum TipoColumna
         ENTERO4
         ENTERO8
-        REAL
         TEXTO
     End Enum
 
     Private Function TipoDe(ByVal tipo As Type) As TipoColumna
         Select Case Type.GetTypeCode(tipo)
-            Case TypeCode.Boolean, TypeCode.Byte, TypeCode.SByte, TypeCode.Int16, TypeCode.UInt16, TypeCode.Int32
+            Case TypeCode.Int32
                 Return TipoColumna.ENTERO4
-            Case TypeCode.UInt32, TypeCode.Int64, TypeCode.UInt64
+            Case TypeCode.Int64
                 Return TipoColumna.ENTERO8
-            Case TypeCode.Single, TypeCode.Double, TypeCode.Decimal
-                Return TipoColumna.REAL
         End Select
         Return TipoColumna.TEXTO
     End Function
@@ -316,7 +303,6 @@ Module ServidorSql
             Select Case tipos(i)
                 Case TipoColumna.ENTERO4 : w.Write(CByte(&H26)) : w.Write(CByte(4))
                 Case TipoColumna.ENTERO8 : w.Write(CByte(&H26)) : w.Write(CByte(8))
-                Case TipoColumna.REAL : w.Write(CByte(&H6D)) : w.Write(CByte(8))
                 Case Else : w.Write(CByte(&HE7)) : w.Write(CUShort(8000)) : w.Write(COLACION)
             End Select
             EscribirBVarChar(w, lector.GetName(i))
@@ -332,8 +318,6 @@ Module ServidorSql
                         If nulo Then w.Write(CByte(0)) Else w.Write(CByte(4)) : w.Write(Convert.ToInt32(valor))
                     Case TipoColumna.ENTERO8
                         If nulo Then w.Write(CByte(0)) Else w.Write(CByte(8)) : w.Write(Convert.ToInt64(valor))
-                    Case TipoColumna.REAL
-                        If nulo Then w.Write(CByte(0)) Else w.Write(CByte(8)) : w.Write(Convert.ToDouble(valor))
                     Case Else
                         If nulo Then
                             w.Write(CUShort(&HFFFF))
