@@ -323,7 +323,7 @@ Public Class BuscarAlumnos
 
     ''' <summary>
     ''' numero, clave_unica and nombre_alumno reject nulls. calificacion is a nullable string so
-    ''' that values like "NP" and "SD" fit beside numbers. It is created only for exam types 1 to 6;
+    ''' that values like "NP" and "SD" fit beside numbers. It is created only for exam types 1 to 8;
     ''' any other type produces a table without it.
     ''' </summary>
     Private Function Crea_Columnas_DataTablexCodigo(ByVal obj_tipo_examen As TIPOSEXAMEN) As DataTable
@@ -368,7 +368,7 @@ Public Class BuscarAlumnos
             dc.ReadOnly = False
             DT_kardex.Columns.Add(dc)
         Else
-            If obj_tipo_examen = 1 OrElse obj_tipo_examen = 2 OrElse obj_tipo_examen = 3 Then
+            If obj_tipo_examen = 1 OrElse obj_tipo_examen = 2 OrElse obj_tipo_examen = 3 OrElse obj_tipo_examen = 7 OrElse obj_tipo_examen = 8 Then
                 dc = New DataColumn("calificacion")
                 dc.DataType = Type.GetType("System.String")
                 dc.AllowDBNull = True

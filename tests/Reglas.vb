@@ -9,11 +9,13 @@ Public Class Reglas
         Call New BuscarAlumnos(CONEXION, CICLO, PERIODO, CStr(materia), grupo, tipo, ordinario).Cargar_dll()
     End Sub
 
-    ' Subjects of 1 to 3 exams allow ORDINARIO, EXTRA and TITULO in an ordinary term and the
-    ' parciales in a special one; of 4 to 6, every type in a special term only; any other count none.
+    ' Subjects of 1 to 3 exams allow ORDINARIO, PASANTIA, EXTRA and TITULO in an ordinary term
+    ' and the parciales in a special one; of 4 to 6, every type in a special term only; any other
+    ' count none.
     <Theory>
     <InlineData(2, BuscarAlumnos.TIPOSEXAMEN.ORDINARIO, True, True)>
     <InlineData(2, BuscarAlumnos.TIPOSEXAMEN.ORDINARIO, False, False)>
+    <InlineData(2, BuscarAlumnos.TIPOSEXAMEN.PASANTIA, True, True)>
     <InlineData(2, BuscarAlumnos.TIPOSEXAMEN.PARCIAL1, False, True)>
     <InlineData(4, BuscarAlumnos.TIPOSEXAMEN.ORDINARIO, True, False)>
     <InlineData(4, BuscarAlumnos.TIPOSEXAMEN.TITULO, False, True)>
