@@ -213,6 +213,13 @@ Public Class FRegresa_Datos
 
                     End If
                 Next
+                ' In an ordinary term the regularización groups are checked as well.
+                If ordinario = 1 AndAlso dt_grupos_regus IsNot Nothing AndAlso dt_grupos_regus.Rows.Count > 0 Then
+                    For i As Integer = 0 To dt_grupos_regus.Rows.Count - 1
+                        buscador_regu = New BuscarAlumnos_Reg(My.Settings.conexion.ToString, ciclo_escolar, periodo, dt_grupos_regus.Rows(i)("clave_materia"), dt_grupos_regus.Rows(i)("clave_grupo"), BuscarAlumnos_Reg.TIPOSEXAMEN.REGULAR)
+                        buscador_regu.Cargar_dll()
+                    Next
+                End If
             End If
 
         Else

@@ -24,12 +24,13 @@ Public Class Trabajos
     <Fact>
     Public Sub Termino_ordinario_completo()
         Termino_Ordinario()
+        Examenes(100, "01", 7)
         Registrar(9, 100, "01", 1, 0)
 
         Dim resultado = New FRegresa_Datos(CONEXION, CICLO, PERIODO, True, FRegresa_Datos.TIPOSEXAMEN.ORDINARIO, 1).Busca_Calificaciones_Faltantes()
 
-        Assert.Equal({"3/100/01/4/1/1", "2/100/01/5/1/1"}, Registrados())
-        Assert.Equal({"100/01/4/900/1", "100/01/5/900/1"}, Examenes_Faltantes(resultado))
+        Assert.Equal({"3/100/01/4/1/1", "2/100/01/5/1/1", "1/100/01/7/1/1", "2/100/01/7/1/1", "3/100/01/7/1/1"}, Registrados())
+        Assert.Equal({"100/01/4/900/1", "100/01/5/900/1", "100/01/7/900/3"}, Examenes_Faltantes(resultado))
     End Sub
 
     <Fact>
