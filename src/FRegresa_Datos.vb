@@ -168,7 +168,7 @@ Public Class FRegresa_Datos
 
     ''' <summary>
     ''' The stored list is cleared only when at least one group was found. With no groups, nothing
-    ''' is cleared and the final query still runs.
+    ''' is cleared and the final query still runs. When the clearing fails, Nothing is returned.
     ''' </summary>
     Public Function Busca_Calificaciones_Faltantes() As DataTable
         Dim buscador As BuscarAlumnos
@@ -177,7 +177,7 @@ Public Class FRegresa_Datos
 
         If examenes_todos = True Then
             If dt_grupos IsNot Nothing AndAlso dt_grupos.Rows.Count > 0 Then
-                Me.Borrar_Alumnos_Faltan_TE(TIPOSEXAMEN.ORDINARIO, Me.ordinario, Me.examenes_todos)
+                If Not Me.Borrar_Alumnos_Faltan_TE(TIPOSEXAMEN.ORDINARIO, Me.ordinario, Me.examenes_todos) Then Return Nothing
                 For i As Integer = 0 To dt_grupos.Rows.Count - 1
                     ' If ordinario is 1, only the final, extraordinary and title exams are
                     ' checked, with the flag True. Any other value checks all six exam types with
@@ -225,7 +225,7 @@ Public Class FRegresa_Datos
         Else
             If obj_tipo_examen = TIPOSEXAMEN.REGULAR Then
                 If dt_grupos_regus IsNot Nothing AndAlso dt_grupos_regus.Rows.Count > 0 Then
-                    Me.Borrar_Alumnos_Faltan_TE(obj_tipo_examen, Me.ordinario, Me.examenes_todos)
+                    If Not Me.Borrar_Alumnos_Faltan_TE(obj_tipo_examen, Me.ordinario, Me.examenes_todos) Then Return Nothing
                     For i As Integer = 0 To dt_grupos_regus.Rows.Count - 1
                         buscador_regu = New BuscarAlumnos_Reg(My.Settings.conexion.ToString, ciclo_escolar, periodo, dt_grupos_regus.Rows(i)("clave_materia"), dt_grupos_regus.Rows(i)("clave_grupo"), obj_tipo_examen)
                         buscador_regu.Cargar_dll()
@@ -233,7 +233,7 @@ Public Class FRegresa_Datos
                 End If
             Else
                 If dt_grupos IsNot Nothing AndAlso dt_grupos.Rows.Count > 0 Then
-                    Me.Borrar_Alumnos_Faltan_TE(obj_tipo_examen, Me.ordinario, Me.examenes_todos)
+                    If Not Me.Borrar_Alumnos_Faltan_TE(obj_tipo_examen, Me.ordinario, Me.examenes_todos) Then Return Nothing
                     For i As Integer = 0 To dt_grupos.Rows.Count - 1
                         buscador = New BuscarAlumnos(My.Settings.conexion.ToString, ciclo_escolar, periodo, dt_grupos.Rows(i)("clave_materia"), dt_grupos.Rows(i)("clave_grupo"), obj_tipo_examen, ordinario)
                         buscador.Cargar_dll()
@@ -273,6 +273,7 @@ Public Class FRegresa_Datos
                     Return True
                 End If
             End If
+            Return True
         Catch ex As Exception
 
         End Try
