@@ -111,7 +111,7 @@ Public Class BuscarAlumnos_Reg
     ''' <summary>
     ''' Loading does not start here; Cargar_dll must be called after the form is built.
     ''' </summary>
-    Private Sub FCapturaCalificaciones_Load( _
+    Private Sub BuscarAlumnos_Reg_Load( _
 ByVal sender As System.Object, ByVal e As System.EventArgs) _
 Handles MyBase.Load
 
@@ -267,7 +267,7 @@ Handles MyBase.Load
     Private Function Consulta_Capturas_BD(ByVal ciclo As String, ByVal periodo As String, ByVal grupo As String, ByVal clave_materia As String) As DataSet
 #Region "OBJETOS"
         Dim sqlDataAdapter As SqlClient.SqlDataAdapter
-        Dim DataTable_resultado As DataSet = Nothing
+        Dim DataSet_resultado As DataSet = Nothing
 #End Region
         sqlDataAdapter = New SqlClient.SqlDataAdapter("Consulta_Capturas7", sqlconexion)
         sqlDataAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
@@ -292,14 +292,14 @@ Handles MyBase.Load
             ' The connection is opened and closed explicitly around Fill. On an exception, the
             ' check after the Try closes it.
             sqlconexion.Open()
-            DataTable_resultado = New DataSet
-            sqlDataAdapter.Fill(DataTable_resultado)
+            DataSet_resultado = New DataSet
+            sqlDataAdapter.Fill(DataSet_resultado)
             sqlDataAdapter.Dispose()
             sqlconexion.Close()
             ' Nothing is returned both on an error and on an empty reply, and a message is shown
             ' in each case. Callers treat Nothing as no data.
-            If DataTable_resultado IsNot Nothing AndAlso DataTable_resultado.Tables.Count > 0 Then
-                Return DataTable_resultado
+            If DataSet_resultado IsNot Nothing AndAlso DataSet_resultado.Tables.Count > 0 Then
+                Return DataSet_resultado
             Else
                 Dim respuesta As DialogResult = MessageBox.Show("NO fueron encontrados Datos", "ERROR", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
@@ -404,18 +404,18 @@ Handles MyBase.Load
         Return dvg_datos
     End Function
     Private Function Inserta_Renglones_DataTablexCodigo(ByVal obj_participantes As DataRow, ByVal DT_gridview As DataTable, ByVal indice As Int16, ByVal DS_Datos As DataSet, ByVal obj_tipo_examen As TIPOSEXAMEN, ByRef existen_calificaciones As Boolean) As DataTable
-        Dim DR_Feria As DataRow = Nothing
+        Dim renglon As DataRow = Nothing
         Dim mostrar_alumno As Boolean = False
-        DR_Feria = DT_gridview.NewRow
+        renglon = DT_gridview.NewRow
         ' numero is the 1-based position. Index 0 shows as 1, and the string is converted to the
         ' Int16 column.
-        DR_Feria.Item(0) = CStr(indice + 1)
-        DR_Feria.Item("clave_unica") = obj_participantes("clave_unica")
-        DR_Feria.Item("nombre_alumno") = obj_participantes("alumno")
+        renglon.Item(0) = CStr(indice + 1)
+        renglon.Item("clave_unica") = obj_participantes("clave_unica")
+        renglon.Item("nombre_alumno") = obj_participantes("alumno")
         ' The revision set is passed straight from the DataSet. When it is empty, no grade is
         ' found for anyone and hay_insc stays False.
-        DR_Feria = Busca_Faltas_Calificaciones_KardexClaveUnica(DS_Datos.Tables(TABLAS.KARDEX), obj_participantes("clave_unica"), DR_Feria, obj_tipo_examen, existen_calificaciones, DS_Datos.Tables(TABLAS.INSCRIP_REV), mostrar_alumno)
-        DT_gridview.Rows.Add(DR_Feria)
+        renglon = Busca_Faltas_Calificaciones_KardexClaveUnica(DS_Datos.Tables(TABLAS.KARDEX), obj_participantes("clave_unica"), renglon, obj_tipo_examen, existen_calificaciones, DS_Datos.Tables(TABLAS.INSCRIP_REV), mostrar_alumno)
+        DT_gridview.Rows.Add(renglon)
         Return DT_gridview
     End Function
     ''' <summary>
@@ -437,7 +437,7 @@ Handles MyBase.Load
     Private Function Inserta_Alumnos_BD(ByVal clave_unica As String, ByVal clave_materia As String, ByVal clave_grupo As String, ByVal tipo_examen As TIPOSEXAMEN, ByVal publicada As Int16) As Boolean
 #Region "OBJETOS"
         Dim sqlDataAdapter As SqlClient.SqlDataAdapter
-        Dim DataTable_resultado As DataSet = Nothing
+        Dim DataSet_resultado As DataSet = Nothing
 #End Region
         sqlDataAdapter = New SqlClient.SqlDataAdapter("Inserta_Alumnos_Faltan_Calificaciones", sqlconexion)
         sqlDataAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
@@ -455,20 +455,20 @@ Handles MyBase.Load
 #End Region
         Try
             sqlconexion.Open()
-            DataTable_resultado = New DataSet
-            sqlDataAdapter.Fill(DataTable_resultado)
+            DataSet_resultado = New DataSet
+            sqlDataAdapter.Fill(DataSet_resultado)
             sqlDataAdapter.Dispose()
             sqlconexion.Close()
-            If DataTable_resultado IsNot Nothing AndAlso DataTable_resultado.Tables.Count > 0 Then
+            If DataSet_resultado IsNot Nothing AndAlso DataSet_resultado.Tables.Count > 0 Then
                 ' Reply codes: -1 in both first cells is a failure, 0 then 1 is success, and 1 in
                 ' the first cell is success. Anything else returns False. An empty first set, or a
                 ' missing second set when the first cell is not 1, throws and shows the error
                 ' message.
-                If DataTable_resultado.Tables(0).Rows(0)(0) = -1 AndAlso DataTable_resultado.Tables(1).Rows(0)(0) = -1 Then
+                If DataSet_resultado.Tables(0).Rows(0)(0) = -1 AndAlso DataSet_resultado.Tables(1).Rows(0)(0) = -1 Then
                     Return False
-                ElseIf DataTable_resultado.Tables(0).Rows(0)(0) = 0 AndAlso DataTable_resultado.Tables(1).Rows(0)(0) = 1 Then
+                ElseIf DataSet_resultado.Tables(0).Rows(0)(0) = 0 AndAlso DataSet_resultado.Tables(1).Rows(0)(0) = 1 Then
                     Return True
-                ElseIf DataTable_resultado.Tables(0).Rows(0)(0) = 1 Then
+                ElseIf DataSet_resultado.Tables(0).Rows(0)(0) = 1 Then
                     Return True
                 Else
                 End If
