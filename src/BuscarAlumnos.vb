@@ -151,7 +151,7 @@ Public Class BuscarAlumnos
     ''' exam count table is empty. On success it also sets the area and exam count, and sets
     ''' DT_Inscripciones to the revalidation table, or to Nothing when that table is empty.
     ''' </summary>
-    Private Function Cargar_Datos(ByRef DS_Datos As DataSet, ByVal clave_ciclo_escolar As String, ByVal perido As String, ByVal clave_grupo As String, ByVal clave_materia As String, ByRef area_materia As Integer, ByRef DT_Inscripciones As DataTable, ByRef num_examenes As Short) As Boolean
+    Private Function Cargar_Datos(ByRef DS_Datos As DataSet, ByVal clave_ciclo_escolar As String, ByVal periodo As String, ByVal clave_grupo As String, ByVal clave_materia As String, ByRef area_materia As Integer, ByRef DT_Inscripciones As DataTable, ByRef num_examenes As Short) As Boolean
         sqlconexion = New SqlClient.SqlConnection(My.Settings.conexion.ToString())
         DS_Datos = Consulta_Capturas_BD(clave_ciclo_escolar, periodo, clave_grupo, clave_materia)
         If DS_Datos Is Nothing OrElse DS_Datos.Tables(TABLAS.INSCRIP).Rows.Count = 0 Then 'NO SE ENCONTRARON DATOS
@@ -417,39 +417,39 @@ Public Class BuscarAlumnos
     ''' width arguments are ignored: cells are centred and sized to the displayed cells. The grid
     ''' font is set again to Arial 9 on each call.
     ''' </summary>
-    Private Function Configura_Columna(ByVal dvg_datos As DataGridView, ByVal col_nombre As String, ByVal encabezado As String, _
+    Private Function Configura_Columna(ByVal dgv_datos As DataGridView, ByVal col_nombre As String, ByVal encabezado As String, _
                                        ByVal visible As Boolean, ByVal solo_lectura As Boolean, ByVal agregada As Boolean, _
                                        ByVal align_header As DataGridViewContentAlignment, ByVal align_cell As DataGridViewContentAlignment, ByVal col_col As Color, Optional ByVal ancho As Short = 0) As DataGridView
         'ancho = 3 se ocupa para poner el ancho del header del datagridview
         If agregada = True Then
-            dvg_datos.Font = New Font("ARIAL", 9)
-            dvg_datos.Columns(col_nombre).SortMode = DataGridViewColumnSortMode.NotSortable
-            dvg_datos.Columns(col_nombre).Visible = visible
-            dvg_datos.Columns(col_nombre).HeaderText = encabezado
-            dvg_datos.Columns(col_nombre).ReadOnly = solo_lectura
-            dvg_datos.Columns(col_nombre).AutoSizeMode = DataGridViewAutoSizeColumnMode.DisplayedCells
-            dvg_datos.Columns(col_nombre).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
+            dgv_datos.Font = New Font("ARIAL", 9)
+            dgv_datos.Columns(col_nombre).SortMode = DataGridViewColumnSortMode.NotSortable
+            dgv_datos.Columns(col_nombre).Visible = visible
+            dgv_datos.Columns(col_nombre).HeaderText = encabezado
+            dgv_datos.Columns(col_nombre).ReadOnly = solo_lectura
+            dgv_datos.Columns(col_nombre).AutoSizeMode = DataGridViewAutoSizeColumnMode.DisplayedCells
+            dgv_datos.Columns(col_nombre).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
         Else 'no se agrego
-            dvg_datos.Font = New Font("ARIAL", 9)
-            dvg_datos.Columns(col_nombre).HeaderCell.Style.Alignment = align_header
-            dvg_datos.Columns(col_nombre).DefaultCellStyle.Alignment = align_cell
-            dvg_datos.Columns(col_nombre).SortMode = DataGridViewColumnSortMode.NotSortable
-            dvg_datos.Columns(col_nombre).Visible = visible
-            dvg_datos.Columns(col_nombre).HeaderText = encabezado
-            dvg_datos.Columns(col_nombre).ReadOnly = solo_lectura
+            dgv_datos.Font = New Font("ARIAL", 9)
+            dgv_datos.Columns(col_nombre).HeaderCell.Style.Alignment = align_header
+            dgv_datos.Columns(col_nombre).DefaultCellStyle.Alignment = align_cell
+            dgv_datos.Columns(col_nombre).SortMode = DataGridViewColumnSortMode.NotSortable
+            dgv_datos.Columns(col_nombre).Visible = visible
+            dgv_datos.Columns(col_nombre).HeaderText = encabezado
+            dgv_datos.Columns(col_nombre).ReadOnly = solo_lectura
             ' Width codes: 0 Fill, 1 ColumnHeader, 2 DisplayedCells, and any other value a fixed
             ' width of 100. The grade column passes 3, so it gets 100.
             If ancho = 0 Then
-                dvg_datos.Columns(col_nombre).AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
+                dgv_datos.Columns(col_nombre).AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
             ElseIf ancho = 1 Then
-                dvg_datos.Columns(col_nombre).AutoSizeMode = DataGridViewAutoSizeColumnMode.ColumnHeader
+                dgv_datos.Columns(col_nombre).AutoSizeMode = DataGridViewAutoSizeColumnMode.ColumnHeader
             ElseIf ancho = 2 Then
-                dvg_datos.Columns(col_nombre).AutoSizeMode = DataGridViewAutoSizeColumnMode.DisplayedCells
+                dgv_datos.Columns(col_nombre).AutoSizeMode = DataGridViewAutoSizeColumnMode.DisplayedCells
             Else
-                dvg_datos.Columns(col_nombre).Width = 100
+                dgv_datos.Columns(col_nombre).Width = 100
             End If
         End If
-        Return dvg_datos
+        Return dgv_datos
     End Function
 
     ''' <summary>

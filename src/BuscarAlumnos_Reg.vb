@@ -135,7 +135,7 @@ Handles MyBase.Load
         End If
         Return Nothing
     End Function
-    Private Function Cargar_Datos(ByRef DS_Datos As DataSet, ByVal clave_ciclo_escolar As String, ByVal perido As String, ByVal clave_grupo As String, ByVal clave_materia As String, ByRef area_materia As Integer, ByRef DT_Inscripciones As DataTable) As Boolean
+    Private Function Cargar_Datos(ByRef DS_Datos As DataSet, ByVal clave_ciclo_escolar As String, ByVal periodo As String, ByVal clave_grupo As String, ByVal clave_materia As String, ByRef area_materia As Integer, ByRef DT_Inscripciones As DataTable) As Boolean
         ' A new connection is built on every load, replacing the one made in the constructor.
         sqlconexion = New SqlClient.SqlConnection(My.Settings.conexion.ToString)
         DS_Datos = Consulta_Capturas_BD(clave_ciclo_escolar, periodo, clave_grupo, clave_materia)
@@ -370,7 +370,7 @@ Handles MyBase.Load
     ''' ancho codes: 0 is Fill, 1 is ColumnHeader, 2 is DisplayedCells, and any other value is a
     ''' fixed 100 px. For example, regularizacion passes 3 and gets 100 px.
     ''' </summary>
-    Private Function Configura_Columna(ByVal dvg_datos As DataGridView, ByVal col_nombre As String, ByVal encabezado As String, ByVal visible As Boolean, ByVal solo_lectura As Boolean, ByVal agregada As Boolean, ByVal align_header As DataGridViewContentAlignment, ByVal align_cell As DataGridViewContentAlignment, ByVal col_col As Color, Optional ByVal ancho As Int16 = 0) As DataGridView
+    Private Function Configura_Columna(ByVal dgv_datos As DataGridView, ByVal col_nombre As String, ByVal encabezado As String, ByVal visible As Boolean, ByVal solo_lectura As Boolean, ByVal agregada As Boolean, ByVal align_header As DataGridViewContentAlignment, ByVal align_cell As DataGridViewContentAlignment, ByVal col_col As Color, Optional ByVal ancho As Int16 = 0) As DataGridView
         ' When agregada is True, the alignment arguments and ancho are ignored. The cells are
         ' centered and size to the displayed cells.
         If agregada Then
@@ -401,7 +401,7 @@ Handles MyBase.Load
                 dgv_datos.Columns(col_nombre).Width = 100
             End If
         End If
-        Return dvg_datos
+        Return dgv_datos
     End Function
     Private Function Inserta_Renglones_DataTablexCodigo(ByVal obj_participantes As DataRow, ByVal DT_gridview As DataTable, ByVal indice As Int16, ByVal DS_Datos As DataSet, ByVal obj_tipo_examen As TIPOSEXAMEN, ByRef existen_calificaciones As Boolean) As DataTable
         Dim renglon As DataRow = Nothing
