@@ -112,8 +112,6 @@ Public Class BuscarAlumnos
 
         If Cargar_Datos(DS_Datos, clave_ciclo_escolar, periodo, clave_grupo, clave_materia, area_materia, DT_Inscripciones, num_examenes) = True Then
             If TipoExamen_vs_NumExamenes(obj_tipo_examen, num_examenes, ordinario) = True Then
-                Dim datosinsertados As Boolean = False
-                Dim continuar_datos As Boolean = False
                 If Cargar_DatagridView(dgv_datos, area_materia, DS_Datos) Then
                     If dgv_datos.DataSource IsNot Nothing Then
                         If dgv_datos.Rows.Count > 0 Then
@@ -519,7 +517,6 @@ Public Class BuscarAlumnos
     ''' </summary>
     Private Function Busca_Faltas_Calificaciones_KardexClaveUnica_Ext(ByVal DT_Kardex As DataTable, ByVal clave_unica As String, ByVal renglon As DataRow, ByVal obj_tipo_examen As TIPOSEXAMEN, ByRef existen_calificaciones As Boolean, ByVal DT_Inscripciones As DataTable, ByRef mostrar_alumno As Boolean) As DataRow
         Try
-            Dim bandera_mostar_alumno_ext As Boolean = False
             If DT_Inscripciones IsNot Nothing AndAlso DT_Inscripciones.Rows.Count > 0 Then
                 'BUSCA CLAVE UNICA EN LAS INSCRIPICONES
                 For x As Short = 0 To DT_Inscripciones.Rows.Count - 1
@@ -531,7 +528,6 @@ Public Class BuscarAlumnos
                                     Select Case DT_Kardex.Rows(y)("clave_tipo_examen")
                                         Case Is = 1
                                             If Valida_Calificacion_ExtraOrdinario(DT_Kardex.Rows(y)("calificacion")) = True Then
-                                                bandera_mostar_alumno_ext = True
                                                 mostrar_alumno = True
                                             End If
                                             ' The kardex and the exam type are linked by
@@ -574,8 +570,8 @@ Public Class BuscarAlumnos
     'BUSCA CALIFICACIONES DE EXTRAORDINARIO
     Private Function Valida_Calificacion_ExtraOrdinario(ByVal calificacion As String) As Boolean
         Try
-            If CStr(calificacion.Trim) <> "" AndAlso calificacion.Trim.Length > 0 Then
-                If CStr(calificacion.Trim) <> "NP" AndAlso CStr(calificacion.Trim) <> "SD" Then
+            If calificacion.Trim <> "" AndAlso calificacion.Trim.Length > 0 Then
+                If calificacion.Trim <> "NP" AndAlso calificacion.Trim <> "SD" Then
                     If CDbl(calificacion.Trim) > 4.9 AndAlso CDbl(calificacion.Trim) < 6 Then
                         Return True
                     End If
@@ -593,8 +589,6 @@ Public Class BuscarAlumnos
     ''' </summary>
     Private Function Busca_Faltas_Calificaciones_KardexClaveUnica_Tit(ByVal DT_Kardex As DataTable, ByVal clave_unica As String, ByVal renglon As DataRow, ByVal obj_tipo_examen As TIPOSEXAMEN, ByRef existen_calificaciones As Boolean, ByVal DT_Inscripciones As DataTable, ByRef mostrar_alumno As Boolean) As DataRow
         Try
-            Dim bandera_mostrar_alumno1 As Boolean = False
-            Dim bandera_mostrar_alumno2 As Boolean = False
             If DT_Inscripciones IsNot Nothing AndAlso DT_Inscripciones.Rows.Count > 0 Then
                 'BUSCA CLAVE UNICA EN LAS INSCRIPCIONES
                 For x As Short = 0 To DT_Inscripciones.Rows.Count - 1
@@ -606,7 +600,6 @@ Public Class BuscarAlumnos
                                     Select Case DT_Kardex.Rows(y)("clave_tipo_examen")
                                         Case Is = 1
                                             If Valida_Calificacion_Ordinario_Tit(DT_Kardex.Rows(y)("calificacion")) = True Then
-                                                bandera_mostrar_alumno1 = True
                                                 mostrar_alumno = True
                                             End If
                                             If obj_tipo_examen - 3 = DT_Kardex.Rows(y)("clave_tipo_examen") Then
@@ -614,7 +607,6 @@ Public Class BuscarAlumnos
                                             End If
                                         Case Is = 2
                                             If Valida_Calificacion_ExtraOrdinario_Tit(DT_Kardex.Rows(y)("calificacion")) = True Then
-                                                bandera_mostrar_alumno2 = True
                                                 mostrar_alumno = True
                                             End If
                                             If obj_tipo_examen - 3 = DT_Kardex.Rows(y)("clave_tipo_examen") Then
@@ -649,12 +641,12 @@ Public Class BuscarAlumnos
     ''' </summary>
     Private Function Valida_Calificacion_Ordinario_Tit(ByVal calificacion As String) As Boolean
         Try
-            If CStr(calificacion.Trim) <> "" AndAlso calificacion.Trim.Length > 0 Then
-                If CStr(calificacion.Trim) <> "NP" AndAlso CStr(calificacion.Trim) <> "SD" Then
+            If calificacion.Trim <> "" AndAlso calificacion.Trim.Length > 0 Then
+                If calificacion.Trim <> "NP" AndAlso calificacion.Trim <> "SD" Then
                     If CDbl(calificacion.Trim) < 5 Then
                         Return True
                     End If
-                ElseIf CStr(calificacion.Trim) = "NP" Then
+                ElseIf calificacion.Trim = "NP" Then
                     Return True
                 End If
             End If
@@ -670,12 +662,12 @@ Public Class BuscarAlumnos
     ''' </summary>
     Private Function Valida_Calificacion_ExtraOrdinario_Tit(ByVal calificacion As String) As Boolean
         Try
-            If CStr(calificacion.Trim) <> "" AndAlso calificacion.Trim.Length > 0 Then
-                If CStr(calificacion.Trim) <> "NP" AndAlso CStr(calificacion.Trim) <> "SD" Then
+            If calificacion.Trim <> "" AndAlso calificacion.Trim.Length > 0 Then
+                If calificacion.Trim <> "NP" AndAlso calificacion.Trim <> "SD" Then
                     If CDbl(calificacion.Trim) < 6 Then
                         Return True
                     End If
-                ElseIf CStr(calificacion.Trim) = "NP" Then
+                ElseIf calificacion.Trim = "NP" Then
                     Return True
                 End If
             End If
@@ -920,8 +912,6 @@ Public Class BuscarAlumnos
     Private Function Busca_Faltas_Calificaciones_ParcialesxClaveUnica(ByVal DT_Parciales As DataTable, ByVal clave_unica As String, ByVal renglon As DataRow, ByVal obj_tipo_examen As TIPOSEXAMEN, ByRef existen_calificaciones As Boolean) As DataRow
         Try
             If DT_Parciales IsNot Nothing AndAlso DT_Parciales.Rows.Count > 0 Then
-                Dim parciales As Short = 0
-                Dim promedio_parciales As Short = 0
                 For x As Short = 0 To DT_Parciales.Rows.Count - 1
                     ' Only the student's row whose numero_parcial is the requested type fills the
                     ' grade cell and sets existen_calificaciones.

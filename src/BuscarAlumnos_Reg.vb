@@ -124,8 +124,6 @@ Handles MyBase.Load
         Dim DS_Datos As DataSet
         DS_Datos = New DataSet
         If Cargar_Datos(DS_Datos, clave_ciclo_escolar, periodo, clave_grupo, clave_materia, area_materia, DT_Inscripciones) Then
-            Dim bien_inserta As Boolean = False
-            Dim bien_inserta_fp As Boolean = False
             If Cargar_DatagridView(dgv_datos, area_materia, DS_Datos) Then
                 ' CargarDatos always returns True, so the count is updated whenever the data
                 ' loaded and the area is allowed.
@@ -244,7 +242,7 @@ Handles MyBase.Load
                                             ' the student and subject, whether or not its type
                                             ' matches. When several rows qualify, the grid shows
                                             ' the grade from the last one in kardex order.
-                                            renglon.Item("regularizacion") = (DT_Kardex.Rows(num_kardex).Item("calificacion"))
+                                            renglon.Item("regularizacion") = DT_Kardex.Rows(num_kardex).Item("calificacion")
                                             If obj_tipo_examen - 3 = DT_Kardex.Rows(num_kardex).Item("clave_tipo_examen") Then
                                                 existen_calificaciones = True
                                                 mostrar_alumno = True
@@ -259,7 +257,7 @@ Handles MyBase.Load
         Catch ex As Exception
             ' On an error, the row is returned as built so far, and the flags keep whatever was
             ' already set.
-            Dim respuesta As DialogResult = MessageBox.Show("Error al buscar calificaciones", "ERROR", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Error al buscar calificaciones", "ERROR", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         Return renglon
     End Function
@@ -301,10 +299,10 @@ Handles MyBase.Load
             If DataSet_resultado IsNot Nothing AndAlso DataSet_resultado.Tables.Count > 0 Then
                 Return DataSet_resultado
             Else
-                Dim respuesta As DialogResult = MessageBox.Show("NO fueron encontrados Datos", "ERROR", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                MessageBox.Show("NO fueron encontrados Datos", "ERROR", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
         Catch ex As Exception
-            Dim respuesta As DialogResult = MessageBox.Show("Ocurrió un error al consultar los datos", "ERROR", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Ocurrió un error al consultar los datos", "ERROR", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         If sqlconexion.State = ConnectionState.Open Then sqlconexion.Close()
         sqlDataAdapter.Dispose()
@@ -378,7 +376,7 @@ Handles MyBase.Load
             ' Sorting is off, so the grid keeps the numero order of enrollment.
             dgv_datos.Columns(col_nombre).SortMode = DataGridViewColumnSortMode.NotSortable
             dgv_datos.Columns(col_nombre).Visible = visible
-            dgv_datos.Columns(col_nombre).HeaderText = (encabezado)
+            dgv_datos.Columns(col_nombre).HeaderText = encabezado
             dgv_datos.Columns(col_nombre).ReadOnly = solo_lectura
             dgv_datos.Columns(col_nombre).AutoSizeMode = DataGridViewAutoSizeColumnMode.DisplayedCells
             dgv_datos.Columns(col_nombre).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
@@ -389,7 +387,7 @@ Handles MyBase.Load
 
             dgv_datos.Columns(col_nombre).SortMode = DataGridViewColumnSortMode.NotSortable
             dgv_datos.Columns(col_nombre).Visible = visible
-            dgv_datos.Columns(col_nombre).HeaderText = (encabezado)
+            dgv_datos.Columns(col_nombre).HeaderText = encabezado
             dgv_datos.Columns(col_nombre).ReadOnly = solo_lectura
             If ancho = 0 Then
                 dgv_datos.Columns(col_nombre).AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
@@ -475,7 +473,7 @@ Handles MyBase.Load
             Else
             End If
         Catch ex As Exception
-            Dim respuesta As DialogResult = MessageBox.Show("Ocurrió un error al consultar los datos", "ERROR", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Ocurrió un error al consultar los datos", "ERROR", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         If sqlconexion.State = ConnectionState.Open Then sqlconexion.Close()
         sqlDataAdapter.Dispose()
@@ -520,7 +518,7 @@ Handles MyBase.Load
                 Return True
             End If
         Catch ex As Exception
-            Dim respuesta As DialogResult = MessageBox.Show("Ocurrió un error al consultar los datos", "ERROR", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Ocurrió un error al consultar los datos", "ERROR", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         If sqlconexion.State = ConnectionState.Open Then sqlconexion.Close()
         sqlDataAdapter.Dispose()
