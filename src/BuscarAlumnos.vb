@@ -347,26 +347,26 @@ Public Class BuscarAlumnos
         dc.ReadOnly = False
         DT_kardex.Columns.Add(dc)
 
-        If obj_tipo_examen = 5 Then 'EXTRA
+        If obj_tipo_examen = TIPOSEXAMEN.EXTRA Then
             dc = New DataColumn("calificacion")
             dc.DataType = Type.GetType("System.String")
             dc.AllowDBNull = True
             dc.ReadOnly = False
             DT_kardex.Columns.Add(dc)
-        ElseIf obj_tipo_examen = 6 Then 'TITULO
+        ElseIf obj_tipo_examen = TIPOSEXAMEN.TITULO Then
             dc = New DataColumn("calificacion")
             dc.DataType = Type.GetType("System.String")
             dc.AllowDBNull = True
             dc.ReadOnly = False
             DT_kardex.Columns.Add(dc)
-        ElseIf obj_tipo_examen = 4 Then 'ORDINARIO
+        ElseIf obj_tipo_examen = TIPOSEXAMEN.ORDINARIO Then
             dc = New DataColumn("calificacion")
             dc.DataType = Type.GetType("System.String")
             dc.AllowDBNull = True
             dc.ReadOnly = False
             DT_kardex.Columns.Add(dc)
         Else
-            If obj_tipo_examen = 1 OrElse obj_tipo_examen = 2 OrElse obj_tipo_examen = 3 OrElse obj_tipo_examen = 7 OrElse obj_tipo_examen = 8 Then
+            If obj_tipo_examen = TIPOSEXAMEN.PARCIAL1 OrElse obj_tipo_examen = TIPOSEXAMEN.PARCIAL2 OrElse obj_tipo_examen = TIPOSEXAMEN.PARCIAL3 OrElse obj_tipo_examen = TIPOSEXAMEN.REGULAR OrElse obj_tipo_examen = TIPOSEXAMEN.PASANTIA Then
                 dc = New DataColumn("calificacion")
                 dc.DataType = Type.GetType("System.String")
                 dc.AllowDBNull = True
@@ -388,23 +388,23 @@ Public Class BuscarAlumnos
         dgv_datos = Configura_Columna(dgv_datos, "numero", "Num.", True, True, True, DataGridViewContentAlignment.NotSet, DataGridViewContentAlignment.MiddleCenter, Color.White, 0)
         dgv_datos = Configura_Columna(dgv_datos, "clave_unica", "Clave Única", True, True, False, DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleCenter, Color.LightGray, 1)
         dgv_datos = Configura_Columna(dgv_datos, "nombre_alumno", "Nombre de Alumno", True, True, False, DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleLeft, Color.White, 0)
-        If obj_tipo_examen = 5 AndAlso ordinario Then 'EXTRA
+        If obj_tipo_examen = TIPOSEXAMEN.EXTRA AndAlso ordinario Then
             dgv_datos = Configura_Columna(dgv_datos, "calificacion", "Extraordinario", True, True, False, DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleCenter, Color.White, 3)
-        ElseIf obj_tipo_examen = 6 AndAlso ordinario Then 'TITULO
+        ElseIf obj_tipo_examen = TIPOSEXAMEN.TITULO AndAlso ordinario Then
             dgv_datos = Configura_Columna(dgv_datos, "calificacion", "Título", True, True, False, DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleCenter, Color.LightGray, 3)
-        ElseIf obj_tipo_examen = 4 AndAlso ordinario Then 'ORDINARIO
+        ElseIf obj_tipo_examen = TIPOSEXAMEN.ORDINARIO AndAlso ordinario Then
             dgv_datos = Configura_Columna(dgv_datos, "calificacion", "Ordinario", True, True, False, DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleCenter, Color.LightGray, 3)
-        ElseIf obj_tipo_examen = 1 AndAlso Not ordinario Then 'PARCIAL1
+        ElseIf obj_tipo_examen = TIPOSEXAMEN.PARCIAL1 AndAlso Not ordinario Then
             dgv_datos = Configura_Columna(dgv_datos, "calificacion", "Parcial 1", True, True, False, DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleCenter, Color.LightGray, 3)
-        ElseIf obj_tipo_examen = 2 AndAlso Not ordinario Then 'PARCIAL2
+        ElseIf obj_tipo_examen = TIPOSEXAMEN.PARCIAL2 AndAlso Not ordinario Then
             dgv_datos = Configura_Columna(dgv_datos, "calificacion", "Parcial 2", True, True, False, DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleCenter, Color.LightGray, 3)
-        ElseIf obj_tipo_examen = 3 AndAlso Not ordinario Then 'PARCIAL3
+        ElseIf obj_tipo_examen = TIPOSEXAMEN.PARCIAL3 AndAlso Not ordinario Then
             dgv_datos = Configura_Columna(dgv_datos, "calificacion", "Parcial 3", True, True, False, DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleCenter, Color.LightGray, 3)
-        ElseIf obj_tipo_examen = 4 AndAlso Not ordinario Then 'ORDINARIO
+        ElseIf obj_tipo_examen = TIPOSEXAMEN.ORDINARIO AndAlso Not ordinario Then
             dgv_datos = Configura_Columna(dgv_datos, "calificacion", "Parcial 4", True, True, False, DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleCenter, Color.LightGray, 3)
-        ElseIf obj_tipo_examen = 5 AndAlso Not ordinario Then 'EXTRA
+        ElseIf obj_tipo_examen = TIPOSEXAMEN.EXTRA AndAlso Not ordinario Then
             dgv_datos = Configura_Columna(dgv_datos, "calificacion", "Parcial 5", True, True, False, DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleCenter, Color.LightGray, 3)
-        ElseIf obj_tipo_examen = 6 AndAlso Not ordinario Then 'TITULO
+        ElseIf obj_tipo_examen = TIPOSEXAMEN.TITULO AndAlso Not ordinario Then
             dgv_datos = Configura_Columna(dgv_datos, "calificacion", "Parcial 6", True, True, False, DataGridViewContentAlignment.MiddleCenter, DataGridViewContentAlignment.MiddleCenter, Color.LightGray, 3)
         End If
         Return dgv_datos
@@ -465,17 +465,17 @@ Public Class BuscarAlumnos
         renglon(0) = CStr(indice + 1)
         renglon("clave_unica") = obj_participantes("clave_unica")
         renglon("nombre_alumno") = obj_participantes("alumno")
-        If obj_tipo_examen = 5 AndAlso ordinario Then 'EXTRA
+        If obj_tipo_examen = TIPOSEXAMEN.EXTRA AndAlso ordinario Then
             renglon = Busca_Faltas_Calificaciones_KardexClaveUnica_Ext(DS_Datos.Tables(TABLAS.KARDEX), CStr(obj_participantes("clave_unica")), renglon, obj_tipo_examen, existen_calificaciones, DS_Datos.Tables(TABLAS.INSCRIP_REV), insertar_renglon)
-        ElseIf obj_tipo_examen = 6 AndAlso ordinario Then 'TITULO
+        ElseIf obj_tipo_examen = TIPOSEXAMEN.TITULO AndAlso ordinario Then
             renglon = Busca_Faltas_Calificaciones_KardexClaveUnica_Tit(DS_Datos.Tables(TABLAS.KARDEX), CStr(obj_participantes("clave_unica")), renglon, obj_tipo_examen, existen_calificaciones, DS_Datos.Tables(TABLAS.INSCRIP_REV), insertar_renglon)
-        ElseIf obj_tipo_examen = 4 AndAlso ordinario Then 'ORDINARIO
+        ElseIf obj_tipo_examen = TIPOSEXAMEN.ORDINARIO AndAlso ordinario Then
             renglon = Busca_Faltas_Calificaciones_KardexClaveUnica_Ord(DS_Datos.Tables(TABLAS.KARDEX), CStr(obj_participantes("clave_unica")), renglon, obj_tipo_examen, existen_calificaciones, DS_Datos.Tables(TABLAS.INSCRIP_REV), insertar_renglon)
         Else
             Dim tomarencuenta As Boolean
             If Not ordinario Then
                 Select Case obj_tipo_examen
-                    Case 1, 2, 3, 4, 5, 6
+                    Case TIPOSEXAMEN.PARCIAL1, TIPOSEXAMEN.PARCIAL2, TIPOSEXAMEN.PARCIAL3, TIPOSEXAMEN.ORDINARIO, TIPOSEXAMEN.EXTRA, TIPOSEXAMEN.TITULO
                         tomarencuenta = True
                     Case Else
                         tomarencuenta = False
@@ -493,7 +493,7 @@ Public Class BuscarAlumnos
         ' kardex search set insertar_renglon. A student left out here is never checked for a
         ' missing grade in Cargar_dll. Every other exam type always adds the row, with or without
         ' a grade.
-        If (obj_tipo_examen = 5 OrElse obj_tipo_examen = 6) AndAlso ordinario Then
+        If (obj_tipo_examen = TIPOSEXAMEN.EXTRA OrElse obj_tipo_examen = TIPOSEXAMEN.TITULO) AndAlso ordinario Then
 
             If insertar_renglon = False Then
                 renglon = Nothing
@@ -919,32 +919,32 @@ Public Class BuscarAlumnos
                         Select Case DT_Parciales.Rows(x)("numero_parcial")
                             Case Is = 1
                                 renglon("calificacion") = DT_Parciales.Rows(x)("calificacion")
-                                If obj_tipo_examen = 1 Then            'PARCIAL1
+                                If obj_tipo_examen = TIPOSEXAMEN.PARCIAL1 Then
                                     existen_calificaciones = True
                                 End If
                             Case Is = 2
                                 renglon("calificacion") = DT_Parciales.Rows(x)("calificacion")
-                                If obj_tipo_examen = 2 Then            'PARCIAL2
+                                If obj_tipo_examen = TIPOSEXAMEN.PARCIAL2 Then
                                     existen_calificaciones = True
                                 End If
                             Case Is = 3
                                 renglon("calificacion") = DT_Parciales.Rows(x)("calificacion")
-                                If obj_tipo_examen = 3 Then            'PARCIAL3
+                                If obj_tipo_examen = TIPOSEXAMEN.PARCIAL3 Then
                                     existen_calificaciones = True
                                 End If
                             Case Is = 4
                                 renglon("calificacion") = DT_Parciales.Rows(x)("calificacion")
-                                If obj_tipo_examen = 4 AndAlso Not ordinario Then        'ORDINARIO
+                                If obj_tipo_examen = TIPOSEXAMEN.ORDINARIO AndAlso Not ordinario Then
                                     existen_calificaciones = True
                                 End If
                             Case Is = 5
                                 renglon("calificacion") = DT_Parciales.Rows(x)("calificacion")
-                                If obj_tipo_examen = 5 AndAlso Not ordinario Then        'EXTRA
+                                If obj_tipo_examen = TIPOSEXAMEN.EXTRA AndAlso Not ordinario Then
                                     existen_calificaciones = True
                                 End If
                             Case Is = 6
                                 renglon("calificacion") = DT_Parciales.Rows(x)("calificacion")
-                                If obj_tipo_examen = 6 AndAlso Not ordinario Then        'TITULO
+                                If obj_tipo_examen = TIPOSEXAMEN.TITULO AndAlso Not ordinario Then
                                     existen_calificaciones = True
                                 End If
                         End Select

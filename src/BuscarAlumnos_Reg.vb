@@ -423,11 +423,11 @@ Handles MyBase.Load
     Private Function Regresa_Area(ByVal DT_Area As DataTable, ByRef area_materia As Integer) As Boolean
         If DT_Area IsNot Nothing AndAlso DT_Area.Rows.Count > 0 Then
             area_materia = DT_Area.Rows(0)(0)
-            If area_materia = 4 OrElse area_materia = 5 Then
+            If area_materia = AREAS.DUI OrElse area_materia = AREAS.SS Then
                 Return False
             End If
         Else
-            area_materia = -1
+            area_materia = AREAS.OTRA
             Return False
         End If
         Return True
